@@ -1,6 +1,8 @@
 Option Strict Off
 Option Explicit On
 
+Namespace ScreenKeyController
+
 Partial Friend Class Application
     Inherits System.Windows.Application
 
@@ -18,3 +20,5 @@ Partial Friend Class Application
         End Get
     End Property
 End Class
+
+End Namespace

@@ -44,6 +44,16 @@ Class LeftWindow
     ''' </summary>
     Private standByMode As Integer = 0
 
+    ''' <summary>
+    ''' Cross pad directions; 0 means none.
+    ''' </summary>
+    Private Enum AxisL
+        Up = 1
+        Down
+        Left
+        Right
+    End Enum
+
     Private lastCrossAxisKnock As Integer = 0
 
     ''' <summary>
