@@ -39,8 +39,8 @@ Class LeftWindow
     Private WithEvents timerToStandByMode As DispatcherTimer
 
     ''' <summary>
-    ''' 0 is active, 101 is waiting out the 5-second idle time, 111 to 120 are fade steps, and 201
-    ''' is standby.
+    ''' 0 is active, 101 is waiting out the 5-second idle time, 111 to 120 are fade steps, the
+    ''' next tick (121) turns to standby, and 201 is standby.
     ''' </summary>
     Private standByMode As Integer = 0
 
@@ -176,7 +176,7 @@ Class LeftWindow
 
                 standByMode += 1
                 timerToStandByMode.Start()
-            Case 131
+            Case 121
                 TernToStandByMode()
         End Select
     End Sub
