@@ -78,6 +78,9 @@ Class LeftWindow
             }
             AddHandler tmr.Tick, Sub() Close()
             tmr.Start()
+        Else
+            Dim keyPanel As New RightWindow With {.leftWindow = Me}
+            keyPanel.Show()
         End If
     End Sub
 
