@@ -4,6 +4,9 @@ Imports System.Runtime.ExceptionServices
 Imports System.Threading
 Imports System.Windows.Threading
 
+' The tests share AppUtil's keys and one thread, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs test bodies on one thread, whose dispatcher AppUtil's timers belong to, and reads the key
 ''' events that the user32 stand-in (stubs/user32.c) writes to USER32_KEY_LOG.
