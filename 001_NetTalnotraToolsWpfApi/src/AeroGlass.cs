@@ -65,16 +65,16 @@ namespace Net.Talnotra.Tools.Wpf.Api
 		private const int WM_DWMNCRENDERINGCHANGED = 799;
 
 		/// <summary>
-		/// With PreserveSig = false, a failing HRESULT is thrown as an exception by the marshaler
-		/// rather than returned.
+		/// Each returns its HRESULT as it is; a failure is not thrown by the marshaler, so the
+		/// caller checks the result.
 		/// </summary>
-		[DllImport("DwmApi.dll", PreserveSig = false)]
+		[DllImport("DwmApi.dll")]
 		private static extern int DwmIsCompositionEnabled(ref bool enabled);
 
-		[DllImport("DwmApi.dll", PreserveSig = false)]
+		[DllImport("DwmApi.dll")]
 		private static extern int DwmExtendFrameIntoClientArea(IntPtr hwnd, ref Margins pMarInset);
 
-		[DllImport("DwmApi.dll", PreserveSig = false)]
+		[DllImport("DwmApi.dll")]
 		private static extern int DwmEnableBlurBehindWindow(IntPtr hWnd, ref DWM_BLURBEHIND pBlurBehind);
 
 		#endregion

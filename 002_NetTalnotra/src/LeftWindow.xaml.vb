@@ -101,14 +101,14 @@ Class LeftWindow
             Case WM_MOUSEACTIVATE
                 handled = True
                 Return New IntPtr(MA_NOACTIVATE)
-            ' The RECT behind lparam is rewritten with Left 0 and Right equal to Width and copied
-            ' back, so the window keeps its full-width horizontal placement. Marshalling errors
-            ' are swallowed so that message processing goes on.
+            ' The RECT behind lparam is rewritten with Left 0 and Right equal to its width in
+            ' pixels and copied back, so the window keeps its full-width horizontal placement.
+            ' Marshalling errors are swallowed so that message processing goes on.
             Case 534
                 Try
                     Dim rc As SimpleRECT = Marshal.PtrToStructure(lparam, GetType(SimpleRECT))
+                    rc.Right -= rc.Left
                     rc.Left = 0
-                    rc.Right = Me.Width
                     Marshal.StructureToPtr(rc, lparam, True)
                 Catch ex As Exception
                 End Try
@@ -139,10 +139,12 @@ Class LeftWindow
 
         Dim newForegroundAppication = GetForegroundWindow
         ' If this window became foreground anyway, hand focus back to the last other window.
-        ' Otherwise, attach input to the new foreground window's thread and remember that window.
+        ' Otherwise, move input from the last window's thread to the new foreground window's thread
+        ' and remember that window.
         If newForegroundAppication = hwndSourceObj.Handle AndAlso retainForegroundAppication <> IntPtr.Zero Then
             SetForegroundWindow(retainForegroundAppication)
         ElseIf newForegroundAppication <> retainForegroundAppication Then
+            AttachThreadInput(appProcessId, GetWindowThreadProcessId(retainForegroundAppication, False), False)
             AttachThreadInput(appProcessId, GetWindowThreadProcessId(newForegroundAppication, False), True)
             retainForegroundAppication = newForegroundAppication
         End If
@@ -186,8 +188,8 @@ Class LeftWindow
 
     Private Sub LayoutCorrect()
         Left = 0
-        ' Width comes from the screen containing point (0, 0).
-        Width = System.Windows.Forms.Screen.GetBounds(New System.Drawing.Point(0, 0)).Width
+        ' Width is the primary screen's, in DIPs.
+        Width = SystemParameters.PrimaryScreenWidth
     End Sub
 
     Private Sub Window_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
@@ -367,8 +369,8 @@ Class LeftWindow
                 If Top < 0 Then
                     Top = 0
                     e.Complete()
-                ElseIf Top > System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - Height Then
-                    Top = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - Height
+                ElseIf Top > SystemParameters.PrimaryScreenHeight - Height Then
+                    Top = SystemParameters.PrimaryScreenHeight - Height
                     e.Complete()
                 End If
             Else
@@ -428,6 +430,7 @@ Class LeftWindow
             KeyButton_UpSub(AxisDown)
             KeyButton_UpSub(AxisLeft)
             KeyButton_UpSub(AxisRight)
+            lastCrossAxisKnock = 0
         End If
     End Sub
     Private WithEvents restoreUiTimer As DispatcherTimer = New DispatcherTimer With { _

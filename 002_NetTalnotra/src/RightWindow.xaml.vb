@@ -63,12 +63,11 @@ Namespace ScreenKeyController
         ''' </summary>
         Protected Overrides Sub OnSourceInitialized(e As System.EventArgs)
             MyBase.OnSourceInitialized(e)
-            ' Docks the panel flush with the primary screen's right edge, e.g. 1920 - 300 gives
-            ' Left = 1920 - 300 = 1620.
-            Me.Left = Screen.PrimaryScreen.Bounds.Width - Me.Width
+            ' Docks the panel flush with the primary screen's right edge, both widths in DIPs, e.g.
+            ' 1920 - 300 gives Left = 1620.
+            Me.Left = SystemParameters.PrimaryScreenWidth - Me.Width
             Net.Talnotra.Tools.Wpf.Api.AeroGlass.ApllyAeroGrass(Me, New Net.Talnotra.Tools.Wpf.Api.AeroGlass.Margins(-1))
 
-            MyBase.OnSourceInitialized(e)
             ' The hook must be installed before the timer starts, because every tick reads
             ' hwndSourceObj.Handle.
             HookStart()
@@ -138,6 +137,8 @@ Namespace ScreenKeyController
             If handleOfForegroundApplication = Me.hwndSourceObj.Handle AndAlso selfActiveWindowHandle <> IntPtr.Zero Then
                 SetForegroundWindow(selfActiveWindowHandle)
             ElseIf handleOfForegroundApplication <> selfActiveWindowHandle Then
+                ' Input is detached from the last window's thread before it is attached to the new one.
+                Me.AttachThreadInput(selfThreadID, Me.GetWindowThreadProcessId(selfActiveWindowHandle, Nothing), False)
                 Dim foregroundAppWindowThreadId As Integer = Me.GetWindowThreadProcessId(handleOfForegroundApplication, Nothing)
                 Me.AttachThreadInput(selfThreadID, foregroundAppWindowThreadId, True)
                 selfActiveWindowHandle = handleOfForegroundApplication
