@@ -35,10 +35,10 @@ namespace Net.Talnotra.Tools.Wpf.Api
 			{
 				// Fractions are dropped toward zero, so 10.7 becomes 10 and -2.5 becomes -2;
 				// values outside the int range throw OverflowException.
-				cxLeftWidth = checked((int)Math.Round(Math.Truncate(left)));
-				cxRightWidth = checked((int)Math.Round(Math.Truncate(right)));
-				cyTopHeight = checked((int)Math.Round(Math.Truncate(top)));
-				cyBottomHeight = checked((int)Math.Round(Math.Truncate(bottom)));
+				cxLeftWidth = checked((int)Math.Truncate(left));
+				cxRightWidth = checked((int)Math.Truncate(right));
+				cyTopHeight = checked((int)Math.Truncate(top));
+				cyBottomHeight = checked((int)Math.Truncate(bottom));
 			}
 
 			/// <summary>
@@ -118,9 +118,7 @@ namespace Net.Talnotra.Tools.Wpf.Api
 			}
 
 			try {
-				WindowInteropHelper helper = new WindowInteropHelper(window);
-				int result;
-				IntPtr handle = helper.Handle;
+				IntPtr handle = new WindowInteropHelper(window).Handle;
 				// The window must already have its handle, for example after SourceInitialized;
 				// otherwise the handle is zero and src is null.
 				HwndSource src = HwndSource.FromHwnd(handle);
@@ -132,7 +130,7 @@ namespace Net.Talnotra.Tools.Wpf.Api
 				src.CompositionTarget.BackgroundColor = Color.FromArgb(0, 0, 0, 0);
 
 				// DWAPI の呼出
-				result = DwmExtendFrameIntoClientArea(handle, ref margin);
+				int result = DwmExtendFrameIntoClientArea(handle, ref margin);
 				if (result != 0) {
 					Marshal.ThrowExceptionForHR(result);
 				}
