@@ -128,20 +128,19 @@ Namespace ScreenKeyController
         ''' read only once, on the first tick.
         ''' </summary>
         Private Sub timerForegroundOtherAppication_Tick(sender As Object, e As EventArgs) Handles timerForegroundOtherAppication.Tick
-            Static selfThreadID As Integer = Me.GetWindowThreadProcessId(Me.hwndSourceObj.Handle, Nothing)
-            Static selfActiveWindowHandle As IntPtr = IntPtr.Zero
+            Static selfThreadID As Integer = GetWindowThreadProcessId(Me.hwndSourceObj.Handle, Nothing)
+            Static lastForegroundWindowHandle As IntPtr = IntPtr.Zero
 
             Dim handleOfForegroundApplication As IntPtr = GetForegroundWindow()
             ' If the panel itself became foreground, focus goes back to the last other window
             ' seen.
-            If handleOfForegroundApplication = Me.hwndSourceObj.Handle AndAlso selfActiveWindowHandle <> IntPtr.Zero Then
-                SetForegroundWindow(selfActiveWindowHandle)
-            ElseIf handleOfForegroundApplication <> selfActiveWindowHandle Then
+            If handleOfForegroundApplication = Me.hwndSourceObj.Handle AndAlso lastForegroundWindowHandle <> IntPtr.Zero Then
+                SetForegroundWindow(lastForegroundWindowHandle)
+            ElseIf handleOfForegroundApplication <> lastForegroundWindowHandle Then
                 ' Input is detached from the last window's thread before it is attached to the new one.
-                Me.AttachThreadInput(selfThreadID, Me.GetWindowThreadProcessId(selfActiveWindowHandle, Nothing), False)
-                Dim foregroundAppWindowThreadId As Integer = Me.GetWindowThreadProcessId(handleOfForegroundApplication, Nothing)
-                Me.AttachThreadInput(selfThreadID, foregroundAppWindowThreadId, True)
-                selfActiveWindowHandle = handleOfForegroundApplication
+                AttachThreadInput(selfThreadID, GetWindowThreadProcessId(lastForegroundWindowHandle, Nothing), False)
+                AttachThreadInput(selfThreadID, GetWindowThreadProcessId(handleOfForegroundApplication, Nothing), True)
+                lastForegroundWindowHandle = handleOfForegroundApplication
             End If
         End Sub
 
