@@ -104,7 +104,7 @@ Class LeftWindow
             ' The RECT behind lparam is rewritten with Left 0 and Right equal to its width in
             ' pixels and copied back, so the window keeps its full-width horizontal placement.
             ' Marshalling errors are swallowed so that message processing goes on.
-            Case 534
+            Case 534 ' WM_MOVING
                 Try
                     Dim rc As SimpleRECT = Marshal.PtrToStructure(lparam, GetType(SimpleRECT))
                     rc.Right -= rc.Left
@@ -112,7 +112,7 @@ Class LeftWindow
                     Marshal.StructureToPtr(rc, lparam, True)
                 Catch ex As Exception
                 End Try
-            Case 126
+            Case 126 ' WM_DISPLAYCHANGE
                 LayoutCorrect()
         End Select
     End Function
@@ -130,11 +130,10 @@ Class LeftWindow
         End If
     End Sub
     Private Sub timerForegroundOtherAppication_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timerForegroundOtherAppication.Tick
-        Const MY_SELF As Integer = 0
-        ' Static, so this is read once, on the first tick. That needs hwndSourceObj, which is why
-        ' HookStart runs before the timer starts. The returned value is the id of this window's
-        ' thread.
-        Static appProcessId As Integer = GetWindowThreadProcessId(hwndSourceObj.Handle, MY_SELF)
+        Const UNUSED_PROCESS_ID As Integer = 0
+        ' Static, so this window's thread id is read once, on the first tick. That needs
+        ' hwndSourceObj, which is why HookStart runs before the timer starts.
+        Static selfThreadID As Integer = GetWindowThreadProcessId(hwndSourceObj.Handle, UNUSED_PROCESS_ID)
         Static retainForegroundAppication As IntPtr = IntPtr.Zero
 
         Dim newForegroundAppication = GetForegroundWindow
@@ -144,8 +143,8 @@ Class LeftWindow
         If newForegroundAppication = hwndSourceObj.Handle AndAlso retainForegroundAppication <> IntPtr.Zero Then
             SetForegroundWindow(retainForegroundAppication)
         ElseIf newForegroundAppication <> retainForegroundAppication Then
-            AttachThreadInput(appProcessId, GetWindowThreadProcessId(retainForegroundAppication, False), False)
-            AttachThreadInput(appProcessId, GetWindowThreadProcessId(newForegroundAppication, False), True)
+            AttachThreadInput(selfThreadID, GetWindowThreadProcessId(retainForegroundAppication, UNUSED_PROCESS_ID), False)
+            AttachThreadInput(selfThreadID, GetWindowThreadProcessId(newForegroundAppication, UNUSED_PROCESS_ID), True)
             retainForegroundAppication = newForegroundAppication
         End If
     End Sub
@@ -213,20 +212,20 @@ Class LeftWindow
         Dim vk As VirtualKeys = GetVirtualKeyByObject(sender)
         ' A value of 0 means the button has no key, so a named custom function is run instead.
         If vk = Nothing Then
-            Dim cfn As String = GetCustomFunctionName(sender)
-            If cfn = "SelectAll" Then
+            Dim customFunction As String = GetCustomFunctionName(sender)
+            If customFunction = "SelectAll" Then
                 SendKey.SendKeyDown(VirtualKeys.VK_CONTROL)
                 SendKey.SendKeyPress(VirtualKeys.VK_A)
                 SendKey.SendKeyUp(VirtualKeys.VK_CONTROL)
-            ElseIf cfn = "Copy" Then
+            ElseIf customFunction = "Copy" Then
                 SendKey.SendKeyDown(VirtualKeys.VK_CONTROL)
                 SendKey.SendKeyPress(VirtualKeys.VK_C)
                 SendKey.SendKeyUp(VirtualKeys.VK_CONTROL)
-            ElseIf cfn = "Paste" Then
+            ElseIf customFunction = "Paste" Then
                 SendKey.SendKeyDown(VirtualKeys.VK_CONTROL)
                 SendKey.SendKeyPress(VirtualKeys.VK_V)
                 SendKey.SendKeyUp(VirtualKeys.VK_CONTROL)
-            ElseIf cfn = "Minimize" Then
+            ElseIf customFunction = "Minimize" Then
                 WindowState = Windows.WindowState.Minimized
             End If
         Else
@@ -303,22 +302,22 @@ Class LeftWindow
             LeftSideGrid_Layer1.Opacity = 0.6
 
             Dim crossAxisKnock As Integer = 0
-            Dim tv = e.CumulativeManipulation.Translation
-            Dim ttlDeffOpt As Single = tv.Length
+            Dim translation = e.CumulativeManipulation.Translation
+            Dim dragLength As Single = translation.Length
 
             ' The Y value is negated because screen Y grows downward, so angles run
             ' counter-clockwise from right. For example, a drag of (0, -30) gives atan2(30, 0) =
             ' 90 degrees, which is Up.
-            Dim degSlope As Single = Math.Atan2(-tv.Y, tv.X) / 2 / Math.PI * 360
+            Dim degSlope As Single = Math.Atan2(-translation.Y, translation.X) / 2 / Math.PI * 360
 
             degSlope = (degSlope + 360.0F) Mod 360.0F
 
             ' Past 13 DIPs the drag counts as activity. Only past 26 DIPs is a direction picked.
             ' Angles between the ranges (for example 30 to 60) and shorter drags give 0, which
             ' means no key.
-            If ttlDeffOpt > 13 Then
+            If dragLength > 13 Then
                 CancelStandByMode()
-                If ttlDeffOpt > 26 Then
+                If dragLength > 26 Then
                     Select Case degSlope
                         Case 60 To 120
                             crossAxisKnock = AxisL.Up
@@ -374,19 +373,19 @@ Class LeftWindow
                     e.Complete()
                 End If
             Else
-                Dim _Scale As Double = e.CumulativeManipulation.Scale.X
+                Dim boardScale As Double = e.CumulativeManipulation.Scale.X
                 ' This maps scale 1 to 1 and 1.5 or more to 0. For example, 1.05 gives 0.9, so the
                 ' boards are 180 wide.
-                _Scale = 3 - _Scale * 2
-                If _Scale < 0 Then
-                    _Scale = 0
+                boardScale = 3 - boardScale * 2
+                If boardScale < 0 Then
+                    boardScale = 0
                 End If
                 ' Below 0.98 (scale above 1.01), the gesture is treated as a pinch preview.
                 ' Otherwise it moves the window vertically.
-                If _Scale < 0.98 Then
+                If boardScale < 0.98 Then
                     If CtrlMacroKeysPanel.Visibility = Visibility.Visible Then
-                        BackBoardL.Width = 200 * _Scale
-                        BackBoardR.Width = 200 * _Scale
+                        BackBoardL.Width = 200 * boardScale
+                        BackBoardR.Width = 200 * boardScale
                     End If
                 Else
                     Top += e.CumulativeManipulation.Translation.Y
@@ -400,7 +399,7 @@ Class LeftWindow
         ' in its own direction, and X is dropped in that case.
         e.TranslationBehavior.InitialVelocity *= -0.18
         If Math.Abs(e.TranslationBehavior.InitialVelocity.Y) > 1 Then
-            e.TranslationBehavior.InitialVelocity = New Vector(0, Math.Sign(e.TranslationBehavior.InitialVelocity.Y) * 1)
+            e.TranslationBehavior.InitialVelocity = New Vector(0, Math.Sign(e.TranslationBehavior.InitialVelocity.Y))
         End If
 
         ' At 1 DIP/ms this stops after about 1042 ms and travels 1/(2*0.00096), which is about 521
