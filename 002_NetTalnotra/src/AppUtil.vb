@@ -43,7 +43,6 @@ Public Class AppUtil
         ' Tag is tried before Content or Header, and for each name normal keys beat modifiers; the
         ' first match wins.
         For Each oneKey In keyNames
-            VirtualKey = CType(0, SendKey.VirtualKeys)
             VirtualKey = KeyboardNormalKeyPress.GetVirtualKey(oneKey)
             If VirtualKey <> CType(0, SendKey.VirtualKeys) Then Return VirtualKey
             VirtualKey = KeyboardModifiredKeyPress.GetVirtualKey(oneKey)
